@@ -11,7 +11,7 @@ Public Class Form1
     Public my_pc = "mailhost.example"               'EHLOで名乗るホスト名
     Public consumerKey = "yourdomain.example"       'OAuthコンシューマーキー
     Public consumerSecret = "YOUR_CONSUMER_SECRET"  'OAuthコンシューマーシークレット
-    Public mail_server = "smtp.gmail.com"           'SMTPSサーバ
+    Public mail_server = If(Environment.GetEnvironmentVariable("MAIL_SERVER"), "smtp.gmail.com") 'SMTPSサーバ (環境変数 MAIL_SERVER で変更できる)
     Public ssl_port As Integer = 465                'ポート番号
     Public mail_cset As String = "ISO-2022-JP"      'メールメッセージの文字コード
 
@@ -159,7 +159,7 @@ Public Class Form1
             wb_All_String = wb_All_String + "To: " + Enc_Base64_2(d2, mail_cset) + "<" + mail_to2 + ">" + vbCrLf
             wb_All_String = wb_All_String + "Subject: " + Enc_Base64_2(subject, mail_cset) + vbCrLf
             wb_All_String = wb_All_String + "Date: " + Me.get_maildate(Now) + vbCrLf
-            wb_All_String = wb_All_String + "MIME-Version: 2.5" + vbCrLf
+            wb_All_String = wb_All_String + "MIME-Version: 1.0" + vbCrLf
             wb_All_String = wb_All_String + "Content-Type: text/plain; charset=""" + mail_cset + """" + vbCrLf
             ' 7bit fits because ISO-2022-JP output uses only 7-bit bytes.
             wb_All_String = wb_All_String + "Content-Transfer-Encoding: 7bit" + vbCrLf + vbCrLf
