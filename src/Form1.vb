@@ -37,7 +37,13 @@ Public Class Form1
         Dim subject As String = Me.TextBox1.Text '件名
         mail_from = Me.TextBox2.Text 'FROM
         mail_from = mail_from.Trim
-        Dim mail_from2 As String = (New System.Net.Mail.MailAddress(mail_from)).Address
+        Dim mail_from2 As String
+        Try
+            mail_from2 = (New System.Net.Mail.MailAddress(mail_from)).Address
+        Catch ex As Exception
+            MsgBox(ex.Message, MsgBoxStyle.Exclamation)
+            Exit Function
+        End Try
         mail_to = Me.TextBox3.Text 'TO
         mail_to = mail_to.Trim
         Dim maildata As String = Me.TextBox4.Text '本文
@@ -125,6 +131,9 @@ Public Class Form1
             '--- Gmail小細工ここから ---
             '認証
             have_serv_txt = StreamWriteAndRead(ssl, "AUTH XOAUTH " + oauth0 + vbCrLf, "ASCII")
+            If have_serv_txt.StartsWith("2") = False Then
+                Throw New Exception("送信エラー:" + have_serv_txt)
+            End If
 
             '--- Gmail小細工ここまで ---
 
@@ -165,12 +174,9 @@ Public Class Form1
             wb_All_String = wb_All_String + "Content-Transfer-Encoding: 7bit" + vbCrLf + vbCrLf
 
             wb_All_String = wb_All_String + maildata + vbCrLf
-            ' A line holding only "." ends the DATA section, so such lines are sent as "..".
-            ' Replace does not catch overlapping matches: in CRLF.CRLF.CRLF the middle CRLF is
-            ' used up by the first match, so the loop runs until none are left.
-            Do While wb_All_String.IndexOf(vbCrLf + "." + vbCrLf) >= 0
-                wb_All_String = wb_All_String.Replace(vbCrLf + "." + vbCrLf, vbCrLf + ".." + vbCrLf)
-            Loop
+            ' The server takes the first "." off every line that starts with one, and a line holding
+            ' only "." ends the DATA section, so each line that starts with "." gets one more in front.
+            wb_All_String = wb_All_String.Replace(vbCrLf + ".", vbCrLf + "..")
             ' The body already ends with CRLF, so this adds the CRLF.CRLF that ends the message.
             wb_All_String = wb_All_String + "." + vbCrLf
 

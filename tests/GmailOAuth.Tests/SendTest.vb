@@ -82,11 +82,13 @@ Public Class SendTest
         Assert.Empty(Directory.GetFiles(server.Item2))
     End Sub
 
-    <Fact>
-    Public Sub EmptyToIsRefused()
+    <Theory>
+    <InlineData("sender@yourdomain.example", "")>
+    <InlineData("", "rcpt@example.com")>
+    Public Sub EmptyAddressIsRefused(from As String, [to] As String)
         Dim server = StartServer("YOUR_CONSUMER_SECRET")
         Using form As New Form1
-            Assert.Single(Send(form, server.Item1, "件名", "sender@yourdomain.example", "", "本文"))
+            Assert.Single(Send(form, server.Item1, "件名", from, [to], "本文"))
             Assert.False(form.IsDisposed)
         End Using
         Assert.Empty(Directory.GetFiles(server.Item2))
