@@ -28,7 +28,6 @@ Public Class Form1
     End Sub
 
     Private Function mail_send_exec() As Boolean
-        Dim funcok As Boolean = False
 
 
         Dim mail_from As String = String.Empty
@@ -50,7 +49,6 @@ Public Class Form1
 
 
         Dim ssl As SslStream = Nothing
-        Dim Stm As NetworkStream = Nothing
 
         Dim client As TcpClient = Nothing
 
@@ -71,7 +69,7 @@ Public Class Form1
 
             ' Signed as a GET of oUri. The nonce and timestamp must be the same values that are
             ' written into the AUTH string below.
-            Dim oSign As Object = base.GenerateSignature(oUri, CStr(consumerKey), CStr(consumerSecret), String.Empty, String.Empty, "GET", timeStamp, nonce, OAuthBase.SignatureTypes.HMACSHA1, normalizedParameters, normalizedUrl)
+            Dim oSign As Object = base.GenerateSignature(oUri, consumerKey, consumerSecret, String.Empty, String.Empty, "GET", timeStamp, nonce, OAuthBase.SignatureTypes.HMACSHA1, normalizedParameters, normalizedUrl)
             ' The signature is URL-encoded before it goes inside the quotes.
             oSign = HttpUtility.UrlEncode(oSign)
             Dim oAh As New StringBuilder("GET " + url + " ")
@@ -208,8 +206,7 @@ Public Class Form1
         End Try
 
 
-        funcok = True
-        Return funcok
+        Return True
     End Function
 
 
