@@ -36,9 +36,9 @@ Public Class Form1
         Dim subject As String = Me.TextBox1.Text '件名
         mail_from = Me.TextBox2.Text 'FROM
         mail_from = mail_from.Trim
-        Dim mail_from2 As String
+        Dim mail_from_addr As String
         Try
-            mail_from2 = (New System.Net.Mail.MailAddress(mail_from)).Address
+            mail_from_addr = (New System.Net.Mail.MailAddress(mail_from)).Address
         Catch ex As Exception
             MsgBox(ex.Message, MsgBoxStyle.Exclamation)
             Exit Function
@@ -53,7 +53,7 @@ Public Class Form1
         Dim client As TcpClient = Nothing
 
         'oAuth作成
-        Dim userName As String = mail_from2.Substring(0, mail_from2.IndexOf("@"))
+        Dim userName As String = mail_from_addr.Substring(0, mail_from_addr.IndexOf("@"))
         ' The requestor id is the sender's name before "@" joined to consumerKey. This exact url
         ' is both signed and sent in the AUTH string, so the two must match.
         Dim url As String = "https://mail.google.com/mail/b/" + userName + "@" & consumerKey & "/smtp/?xoauth_requestor_id=" & HttpUtility.UrlEncode(userName + "@" & consumerKey)
@@ -81,7 +81,7 @@ Public Class Form1
             oAh.AppendFormat("oauth_version=""{0}""", "1.0")
             ' The AUTH string is "GET <url> " followed by the quoted oauth_ fields separated by
             ' commas, Base64-encoded from UTF-8.
-            Dim oauth0 As String = Enc_Base64_1(oAh.ToString, "UTF-8")
+            Dim xoauth_string As String = Enc_Base64(oAh.ToString, "UTF-8")
 
             Dim connected As Object = False
             ' Up to 10 connection attempts. After the 10th failure the error is shown and the
@@ -128,7 +128,7 @@ Public Class Form1
 
             '--- Gmail小細工ここから ---
             '認証
-            have_serv_txt = StreamWriteAndRead(ssl, "AUTH XOAUTH " + oauth0 + vbCrLf, "ASCII")
+            have_serv_txt = StreamWriteAndRead(ssl, "AUTH XOAUTH " + xoauth_string + vbCrLf, "ASCII")
             If have_serv_txt.StartsWith("2") = False Then
                 Throw New Exception("送信エラー:" + have_serv_txt)
             End If
@@ -137,13 +137,13 @@ Public Class Form1
 
 
             'SMTPセッションを始める
-            have_serv_txt = StreamWriteAndRead(ssl, "MAIL FROM:<" + mail_from2 + ">" + vbCrLf, mail_cset)
+            have_serv_txt = StreamWriteAndRead(ssl, "MAIL FROM:<" + mail_from_addr + ">" + vbCrLf, mail_cset)
             If have_serv_txt.StartsWith("2") = False Then
                 Throw New Exception("送信エラー:" + have_serv_txt)
             End If
             mail_to = mail_to.Trim
-            Dim mail_to2 As String = (New System.Net.Mail.MailAddress(mail_to)).Address
-            have_serv_txt = StreamWriteAndRead(ssl, "RCPT TO:<" + mail_to2 + ">" + vbCrLf, mail_cset)
+            Dim mail_to_addr As String = (New System.Net.Mail.MailAddress(mail_to)).Address
+            have_serv_txt = StreamWriteAndRead(ssl, "RCPT TO:<" + mail_to_addr + ">" + vbCrLf, mail_cset)
             If have_serv_txt.StartsWith("2") = False Then
                 Throw New Exception("送信エラー:" + have_serv_txt)
             End If
@@ -158,13 +158,13 @@ Public Class Form1
             'SMTPトランザクション
             '　メール本文
             Dim wb_All_String As String = ""
-            ' DisplayName is empty when none was typed. Enc_Base64_2 then returns "", so the
+            ' DisplayName is empty when none was typed. Enc_MimeWord then returns "", so the
             ' header becomes "From: <address>".
-            Dim d1 As String = New System.Net.Mail.MailAddress(mail_from).DisplayName
-            wb_All_String = wb_All_String + "From: " + Enc_Base64_2(d1, mail_cset) + "<" + mail_from2 + ">" + vbCrLf
-            Dim d2 As String = New System.Net.Mail.MailAddress(mail_to).DisplayName
-            wb_All_String = wb_All_String + "To: " + Enc_Base64_2(d2, mail_cset) + "<" + mail_to2 + ">" + vbCrLf
-            wb_All_String = wb_All_String + "Subject: " + Enc_Base64_2(subject, mail_cset) + vbCrLf
+            Dim mail_from_name As String = New System.Net.Mail.MailAddress(mail_from).DisplayName
+            wb_All_String = wb_All_String + "From: " + Enc_MimeWord(mail_from_name, mail_cset) + "<" + mail_from_addr + ">" + vbCrLf
+            Dim mail_to_name As String = New System.Net.Mail.MailAddress(mail_to).DisplayName
+            wb_All_String = wb_All_String + "To: " + Enc_MimeWord(mail_to_name, mail_cset) + "<" + mail_to_addr + ">" + vbCrLf
+            wb_All_String = wb_All_String + "Subject: " + Enc_MimeWord(subject, mail_cset) + vbCrLf
             wb_All_String = wb_All_String + "Date: " + Me.get_maildate(Now) + vbCrLf
             wb_All_String = wb_All_String + "MIME-Version: 1.0" + vbCrLf
             wb_All_String = wb_All_String + "Content-Type: text/plain; charset=""" + mail_cset + """" + vbCrLf
@@ -257,7 +257,7 @@ Public Class Form1
     ''' <param name="str">元の文字列</param>
     ''' <param name="cst">文字セット</param>
     ''' <returns></returns>
-    Private Function Enc_Base64_1(ByVal str As String, ByVal cst As String) As String
+    Private Function Enc_Base64(ByVal str As String, ByVal cst As String) As String
         If str = "" Then Return ""
 
         Dim enc As Encoding = System.Text.Encoding.GetEncoding(cst)
@@ -265,12 +265,12 @@ Public Class Form1
     End Function
 
     ''' <summary>
-    ''' 文字列をbase64文字列に変換する
+    ''' 文字列をMIMEのエンコードワード(base64)に変換する
     ''' </summary>
     ''' <param name="str">元の文字列</param>
     ''' <param name="cst">文字セット</param>
     ''' <returns></returns>
-    Private Function Enc_Base64_2(ByVal str As String, ByVal cst As String) As String
+    Private Function Enc_MimeWord(ByVal str As String, ByVal cst As String) As String
         If str = "" Then Return ""
 
         Dim enc As Encoding = System.Text.Encoding.GetEncoding(cst)
